@@ -160,7 +160,7 @@ Public Class PDFFooter
                 Dim cb5 As PdfContentByte = writer.DirectContentUnder
                 Dim bf5 As BaseFont = BaseFont.CreateFont(BaseFont.HELVETICA, BaseFont.CP1252, BaseFont.EMBEDDED)
                 cb5.BeginText()
-                cb5.SetColorFill(BaseColor.LIGHT_GRAY)
+                cb5.SetColorFill(BaseColor.LightGray)
                 cb5.SetFontAndSize(bf5, xFontSize)
                 cb5.ShowTextAligned(Element.ALIGN_CENTER, sAddtext.ToString(), myX, myY, xRotation)
                 cb5.EndText()
