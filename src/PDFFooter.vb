@@ -126,6 +126,7 @@ Public Class PDFFooter
             _FileData = _FileData.Replace("../Img/", HttpContext.Current.Server.MapPath("~") & "/Radiology/Img/")
             HospitalInformationIncReport(_FileData)
         End If
+        myNewPage = False
 
 
         Dim litHeader As New Literal()
@@ -305,7 +306,6 @@ Public Class PDFFooter
             ' 10 points. The total drawn into it later completes the text.
             cb.AddTemplate(template, pageSize.GetRight(5) - len, pageSize.GetBottom(10))
         End If
-        myNewPage = False
     End Sub
 
 
@@ -590,11 +590,11 @@ Public Class PDFFooter
     ''' next call.
     ''' </summary>
     Sub newPage(ByVal document As iTextSharp.text.Document, Optional ByVal sPriliminaryResult As String = "")
-        document.NewPage()
-        ' This must be set after NewPage, because closing the current page runs OnEndPage, which
-        ' clears the flag.
+        ' This must be set before NewPage, because NewPage ends the current page and at once starts
+        ' the next one, whose OnStartPage reads the flag and the watermark and then clears the flag.
         myNewPage = True
         sPriliminary = sPriliminaryResult
+        document.NewPage()
     End Sub
 
 

@@ -50,6 +50,21 @@ Public Class PrintTests
     End Sub
 
     <Fact>
+    Public Sub NewPageOpensWithShortHeaderAndTheWatermarkThatStays()
+        Dim pdf As Byte() = Print("bmcslno=B1&ltcode=Ravi%20Kumar")
+        Dim pages As String() = PageTexts(pdf)
+        Dim reader As New iTextSharp.text.pdf.PdfReader(pdf)
+        Dim watermarked = Function(page As Integer) Text.Encoding.ASCII.GetString(reader.GetPageContent(page + 1)).Contains("(Preliminary Result)")
+        Dim second As Integer = Array.FindIndex(pages, Function(text) text.Contains("Ultrasound abdomen"))
+        Assert.False(watermarked(second - 1))
+        Assert.Contains("City General Hospital", pages(second))
+        Assert.DoesNotContain("Patient No", pages(second))
+        Assert.True(watermarked(second))
+        Assert.Contains("Patient No : PT100", pages(second + 1))
+        Assert.True(watermarked(second + 1))
+    End Sub
+
+    <Fact>
     Public Sub TreeViewBlanksTheVisitFields()
         Dim page As String = PageTexts(Print("bmcslno=B1&ltcode=Ravi%20Kumar&treeView=Y"))(0)
         Assert.Contains("Patient No : PT100", page)
