@@ -8,10 +8,13 @@ cd "$(dirname "$0")"
 root=$(pwd)
 packages="mono-runtime libmono-system-web4.0-cil libmono-system-data4.0-cil mono-fastcgi-server4 nginx-light postgresql poppler-utils"
 
-stop() {
-    if [ -f /tmp/radiology-nginx.pid ]; then nginx -c /tmp/radiology-nginx.conf -s stop || true; fi
+postgresql() {
+    pg_ctlcluster $(pg_lsclusters -h | head -n 1 | cut -d ' ' -f 1,2) "$1" || true
+}
+
+stop_web() {
+    if [ -f /tmp/radiology-nginx.pid ]; then nginx -c /tmp/radiology-nginx.conf -s stop || true; sleep 1; fi
     pkill -f fastcgi-mono-server4 || true
-    pg_ctlcluster $(pg_lsclusters -h | head -n 1 | cut -d ' ' -f 1,2) stop || true
 }
 
 start() {
@@ -19,14 +22,14 @@ start() {
         apt-get update
         DEBIAN_FRONTEND=noninteractive apt-get install -y $packages
     fi
-    pg_ctlcluster $(pg_lsclusters -h | head -n 1 | cut -d ' ' -f 1,2) start || true
+    postgresql start
     if ! runuser -u postgres -- psql -tAc "SELECT 1 FROM pg_database WHERE datname = 'cas'" | grep -q 1; then
         runuser -u postgres -- psql -c "CREATE ROLE cas LOGIN PASSWORD 'cas'"
         runuser -u postgres -- createdb -O cas cas
         PGPASSWORD=cas psql -h localhost -U cas -d cas -q -f db/schema.sql
     fi
     dotnet build src/App.vbproj
-    pkill -f fastcgi-mono-server4 || true
+    stop_web
     fastcgi-mono-server4 /applications=/:"$root/src" /socket=tcp:127.0.0.1:9000 > /tmp/radiology-fastcgi.log 2>&1 &
     cat > /tmp/radiology-nginx.conf <<CONF
 pid /tmp/radiology-nginx.pid;
@@ -46,7 +49,6 @@ http {
     }
 }
 CONF
-    if [ -f /tmp/radiology-nginx.pid ]; then nginx -c /tmp/radiology-nginx.conf -s stop || true; sleep 1; fi
     nginx -c /tmp/radiology-nginx.conf
     for i in $(seq 60); do
         if curl -sf http://127.0.0.1:8080/SignIn.axd > /dev/null; then return 0; fi
@@ -59,6 +61,6 @@ CONF
 case "${1:-}" in
     start) start ;;
     test) start && dotnet test tests ;;
-    stop) stop ;;
+    stop) stop_web && postgresql stop ;;
     *) echo "usage: bash run.sh start|test|stop" >&2; exit 2 ;;
 esac

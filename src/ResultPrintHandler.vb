@@ -16,15 +16,16 @@ Public Class ResultPrintHandler
         Dim printData As DataTable = New RadiologyBLL().GetPrintData(bills)
         context.Items("PrintData") = printData
         Dim footer As PDFFooter
+        ' Only the bills table print looks the bill up from the session at each page start.
+        Dim perBill As Boolean = False
         If context.Request("index") = "T" Then
             footer = New PDFFooter("T")
         ElseIf bills.Length = 1 Then
             footer = New PDFFooter(bills(0), context.Request("ltcode"))
         Else
             footer = New PDFFooter(printData)
+            perBill = True
         End If
-        ' Only the bills table print looks the bill up from the session at each page start.
-        Dim perBill As Boolean = bills.Length > 1 AndAlso context.Request("index") <> "T"
         context.Session.Remove("CurBmcSlno")
 
         Dim output As New MemoryStream()
