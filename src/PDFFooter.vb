@@ -294,6 +294,8 @@ Public Class PDFFooter
         End If
         cb.EndText()
         If Index = "T" Then
+            ' Each page gets a template of its own, so it shows only its own number.
+            template = cb.CreateTemplate(50, 50)
             template.BeginText()
             template.SetFontAndSize(bf, 11)
             template.SetTextMatrix(0, 0)
@@ -456,19 +458,19 @@ Public Class PDFFooter
                     Dim gintyearage As Integer = 0
                     ' Age parts always come from the first row and only parts above zero are
                     ' added. Year 34, month 2, day 0 gives "34Y 2M ".
-                    If Not IsDBNull(dtResult.Rows(0)("PTN_YEARAGE")) And dtResult.Rows(0)("PTN_YEARAGE") > 0 Then
+                    If Not IsDBNull(dtResult.Rows(0)("PTN_YEARAGE")) AndAlso dtResult.Rows(0)("PTN_YEARAGE") > 0 Then
                         If strage <> "" Then
                             strage = strage & ""
                         End If
                         strage = strage + dtResult.Rows(0)("PTN_YEARAGE").ToString + "Y "
                     End If
-                    If Not IsDBNull(dtResult.Rows(0)("PTN_MONTHAGE")) And dtResult.Rows(0)("PTN_MONTHAGE") > 0 Then
+                    If Not IsDBNull(dtResult.Rows(0)("PTN_MONTHAGE")) AndAlso dtResult.Rows(0)("PTN_MONTHAGE") > 0 Then
                         If strage <> "" Then
                             strage = strage & ""
                         End If
                         strage = strage + dtResult.Rows(0)("PTN_MONTHAGE").ToString + "M "
                     End If
-                    If Not IsDBNull(dtResult.Rows(0)("PTN_DAYAGE")) And dtResult.Rows(0)("PTN_DAYAGE") > 0 Then
+                    If Not IsDBNull(dtResult.Rows(0)("PTN_DAYAGE")) AndAlso dtResult.Rows(0)("PTN_DAYAGE") > 0 Then
                         If strage <> "" Then
                             strage = strage & ""
                         End If

@@ -30,6 +30,7 @@ Public Class PrintTests
         Assert.True(second > 1)
         For page As Integer = 0 To second - 1
             Assert.Contains("Patient No : PT200", pages(page))
+            Assert.Contains("Gender / Age : Female / 51Y 3D", pages(page))
         Next
         Assert.Contains("Patient No : PT100", pages(second))
         Assert.Contains("Patient No : PT100", pages(second + 1))
@@ -42,10 +43,11 @@ Public Class PrintTests
     Public Sub ShortHeaderPrintHasTheHospitalOnlyAndNoNotes()
         Dim pages As String() = PageTexts(Print("bmcslno=B1&ltcode=Ravi%20Kumar&index=T"))
         Assert.True(pages.Length > 1)
-        For Each text As String In pages
-            Assert.Contains("City General Hospital", text)
-            Assert.DoesNotContain("Patient No", text)
-            Assert.DoesNotContain("Results delivered", text)
+        For page As Integer = 1 To pages.Length
+            Assert.Contains("City General Hospital", pages(page - 1))
+            Assert.DoesNotContain("Patient No", pages(page - 1))
+            Assert.DoesNotContain("Results delivered", pages(page - 1))
+            Assert.Contains("Page " & page & " of " & page, pages(page - 1))
         Next
     End Sub
 

@@ -17,7 +17,7 @@ INSERT INTO hospital VALUES ('H1', 'City General Hospital', '12 Harbour Road', N
     ('H2', 'Hill Side Clinic', 'Hill Road', NULL, NULL, NULL, NULL, NULL);
 INSERT INTO hospitalnotes VALUES ('H1', 'Results delivered at the radiology counter', 'Bring this report to your next visit');
 INSERT INTO userprofile VALUES ('u1', 'Anita Varma'), ('u2', 'Joseph Paul');
-INSERT INTO patient VALUES ('PT100', 'Mr', 'john mathew', 'M', 34, 2, 0), ('PT200', 'Mrs', 'mary thomas', 'F', 51, 0, 3);
+INSERT INTO patient VALUES ('PT100', 'Mr', 'john mathew', 'M', 34, 2, 0), ('PT200', 'Mrs', 'mary thomas', 'F', 51, NULL, 3);
 INSERT INTO bill VALUES ('B1', 1, 'INV-0001', 'PT100', '2026-12-01 09:30', 'Lakeside Clinic', 'Dr Rao', 'Dr Nair', 'IP-77', 'B-12', 'ORD-5', 'Y', 'Y'),
     ('B2', 1, 'INV-0002', 'PT200', '2026-12-02 10:00', NULL, NULL, 'Dr Iyer', NULL, NULL, NULL, 'N', 'N'),
     ('B3', 1, 'INV-0003', 'PT200', NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, 'N');
