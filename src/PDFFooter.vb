@@ -105,10 +105,10 @@ Public Class PDFFooter
         If Not myNewPage Then
 
 
-            Dim SingleImgDirPath As String = ""
-            SingleImgDirPath = HttpContext.Current.Server.MapPath("~") & "/Radiology/html/"
+            Dim HtmlDirPath As String = ""
+            HtmlDirPath = HttpContext.Current.Server.MapPath("~") & "/Radiology/html/"
 
-            Dim _Fi_ConFile As New FileInfo(SingleImgDirPath & "SingleHeader.html")
+            Dim _Fi_ConFile As New FileInfo(HtmlDirPath & "SingleHeader.html")
             Dim _Dr_ConFile As StreamReader = _Fi_ConFile.OpenText()
             _FileData = HttpContext.Current.Server.HtmlDecode(_Dr_ConFile.ReadToEnd())
             _Dr_ConFile.Close()
@@ -116,10 +116,10 @@ Public Class PDFFooter
             HospitalInformationIncReport(_FileData)
             PatientInformationIncReport(pbmcslno, _FileData)
         Else
-            Dim SingleImgDirPath As String = ""
-            SingleImgDirPath = HttpContext.Current.Server.MapPath("~") & "/Radiology/html/"
+            Dim HtmlDirPath As String = ""
+            HtmlDirPath = HttpContext.Current.Server.MapPath("~") & "/Radiology/html/"
 
-            Dim _Fi_ConFile As New FileInfo(SingleImgDirPath & "Header.html")
+            Dim _Fi_ConFile As New FileInfo(HtmlDirPath & "Header.html")
             Dim _Dr_ConFile As StreamReader = _Fi_ConFile.OpenText()
             _FileData = HttpContext.Current.Server.HtmlDecode(_Dr_ConFile.ReadToEnd())
             _Dr_ConFile.Close()
@@ -131,13 +131,13 @@ Public Class PDFFooter
 
         Dim litHeader As New Literal()
         litHeader.Text = _FileData
-        Dim stringWriter As New System.Text.StringBuilder()
-        Dim sw As New StringWriter(stringWriter)
+        Dim sb As New System.Text.StringBuilder()
+        Dim sw As New StringWriter(sb)
         Dim hw As New HtmlTextWriter(sw)
 
         litHeader.RenderControl(hw)
 
-        Dim reader As New StringReader(stringWriter.ToString())
+        Dim reader As New StringReader(sb.ToString())
 
         If sPriliminary <> "" Then
             Dim sAddtext As String = ""
@@ -158,13 +158,13 @@ Public Class PDFFooter
                 ' DirectContentUnder draws beneath the page content, so the gray text shows behind
                 ' the report. A flag other than F, Y or P draws empty text. Any failure is ignored
                 ' and the page goes on without a watermark.
-                Dim cb5 As PdfContentByte = writer.DirectContentUnder
-                Dim bf5 As BaseFont = BaseFont.CreateFont(BaseFont.HELVETICA, BaseFont.CP1252, BaseFont.EMBEDDED)
-                cb5.BeginText()
-                cb5.SetColorFill(BaseColor.LightGray)
-                cb5.SetFontAndSize(bf5, xFontSize)
-                cb5.ShowTextAligned(Element.ALIGN_CENTER, sAddtext.ToString(), myX, myY, xRotation)
-                cb5.EndText()
+                Dim cbWatermark As PdfContentByte = writer.DirectContentUnder
+                Dim bfWatermark As BaseFont = BaseFont.CreateFont(BaseFont.HELVETICA, BaseFont.CP1252, BaseFont.EMBEDDED)
+                cbWatermark.BeginText()
+                cbWatermark.SetColorFill(BaseColor.LightGray)
+                cbWatermark.SetFontAndSize(bfWatermark, xFontSize)
+                cbWatermark.ShowTextAligned(Element.ALIGN_CENTER, sAddtext.ToString(), myX, myY, xRotation)
+                cbWatermark.EndText()
             Catch ex As Exception
 
             End Try
@@ -194,24 +194,24 @@ Public Class PDFFooter
         pagecount += 1
         Dim _FileData As String = ""
         MyBase.OnEndPage(writer, document)
-        Dim gwww As Integer = 0
+        Dim showPageNumber As Integer = 0
         ' A missing setting shows page numbers, "1" shows them, and any other value hides them.
         Dim showpageno As String = System.Configuration.ConfigurationManager.AppSettings("RadiologyPrintShowPageNo")
         If Not IsNothing(showpageno) Then
             If showpageno = "1" Then
-                gwww = 1
+                showPageNumber = 1
             Else
-                gwww = 0
+                showPageNumber = 0
             End If
         Else
-            gwww = 1
+            showPageNumber = 1
         End If
 
 
-        Dim SingleImgDirPath As String = ""
-        SingleImgDirPath = HttpContext.Current.Server.MapPath("~") & "/Radiology/html/"
+        Dim HtmlDirPath As String = ""
+        HtmlDirPath = HttpContext.Current.Server.MapPath("~") & "/Radiology/html/"
 
-        Dim _Fi_ConFile As New FileInfo(SingleImgDirPath & "Footer.html")
+        Dim _Fi_ConFile As New FileInfo(HtmlDirPath & "Footer.html")
         Dim _Dr_ConFile As StreamReader = _Fi_ConFile.OpenText()
         _FileData = HttpContext.Current.Server.HtmlDecode(_Dr_ConFile.ReadToEnd())
         _Dr_ConFile.Close()
@@ -289,7 +289,7 @@ Public Class PDFFooter
         cb.BeginText()
         cb.SetFontAndSize(bf, 11)
         cb.SetTextMatrix(pageSize.GetLeft(40), pageSize.GetBottom(10))
-        If Not IsNothing(gwww) AndAlso gwww = 1 Then
+        If Not IsNothing(showPageNumber) AndAlso showPageNumber = 1 Then
             cb.ShowTextAligned(PdfContentByte.ALIGN_CENTER, iPageNumber, pageSize.GetRight(75), pageSize.GetBottom(10), 0)
         End If
         cb.EndText()
@@ -303,7 +303,7 @@ Public Class PDFFooter
             template.EndText()
         End If
 
-        If Not IsNothing(gwww) AndAlso gwww = 1 Then
+        If Not IsNothing(showPageNumber) AndAlso showPageNumber = 1 Then
             ' The template is placed just left of the right edge by the width of "Page n of " at
             ' 10 points. The total drawn into it later completes the text.
             cb.AddTemplate(template, pageSize.GetRight(5) - len, pageSize.GetBottom(10))
@@ -412,7 +412,7 @@ Public Class PDFFooter
         Dim pdcode As String = ""
         Dim Test1 As String = ""
         Dim pdcodewhere As String = ""
-        Dim visit As String = ""
+        Dim patientName As String = ""
         Dim strage As String = ""
         For i = 0 To dtPage.Rows.Count - 1
             ' Builds a quoted, comma separated list. Codes P1 and P2 give 'P1','P2' after the
@@ -440,8 +440,8 @@ Public Class PDFFooter
                     _FileData = _FileData.Replace("[InvoiceNo]", dtResult.Rows(i)("BM_NO"))
                     ' The alias and name are joined with ". ". An alias that already ends in a
                     ' period gives "..", which is cut back to "." before proper casing.
-                    visit = If(Not IsDBNull(dtResult.Rows(i)("sac_alias") + ". " + dtResult.Rows(i)("PTC_NAME")), dtResult.Rows(i)("sac_alias") + ". " + dtResult.Rows(i)("PTC_NAME"), "")
-                    _FileData = _FileData.Replace("[Name]", StrConv(visit.ToString.Replace("..", "."), VbStrConv.ProperCase))
+                    patientName = If(Not IsDBNull(dtResult.Rows(i)("sac_alias") + ". " + dtResult.Rows(i)("PTC_NAME")), dtResult.Rows(i)("sac_alias") + ". " + dtResult.Rows(i)("PTC_NAME"), "")
+                    _FileData = _FileData.Replace("[Name]", StrConv(patientName.ToString.Replace("..", "."), VbStrConv.ProperCase))
 
                     ' Sex codes other than F and M leave the gender text as it was.
                     If Not IsDBNull(dtResult.Rows(i)("PTC_SEX")) Then
@@ -537,11 +537,11 @@ Public Class PDFFooter
                         Else
                             _FileData = _FileData.Replace("[OrderNo]", "")
                         End If
-                        Dim MlcIsNo As Boolean = False
+                        Dim IsMlc As Boolean = False
                         If Not IsDBNull(dtResult.Rows(i)("BMC_MLC")) Then
                             If dtResult.Rows(i)("BMC_MLC") = "Y" Then
                                 _FileData = _FileData.Replace("[MLC]", "<span><b>MLC</b></span>")
-                                MlcIsNo = True
+                                IsMlc = True
                             Else
                                 _FileData = _FileData.Replace("[MLC]", "")
                             End If
@@ -551,7 +551,7 @@ Public Class PDFFooter
                         ' When the bill is both MLC and insured, the insured tag gets a leading
                         ' dash so it reads after the MLC tag.
                         If dtResult.Rows(i)("insured") = "Y" Then
-                            If MlcIsNo = True Then
+                            If IsMlc = True Then
                                 _FileData = _FileData.Replace("[Insured]", "<span><b>- Insured</b></span>")
                             Else
                                 _FileData = _FileData.Replace("[Insured]", "<span><b>Insured</b></span>")
