@@ -163,7 +163,7 @@ Public Class PDFFooter
                 cbWatermark.BeginText()
                 cbWatermark.SetColorFill(BaseColor.LightGray)
                 cbWatermark.SetFontAndSize(bfWatermark, xFontSize)
-                cbWatermark.ShowTextAligned(Element.ALIGN_CENTER, sAddtext.ToString(), myX, myY, xRotation)
+                cbWatermark.ShowTextAligned(Element.ALIGN_CENTER, sAddtext, myX, myY, xRotation)
                 cbWatermark.EndText()
             Catch ex As Exception
 
@@ -281,15 +281,14 @@ Public Class PDFFooter
         htmlPTable.WriteSelectedRows(0, -1, document.Left, document.Bottom, writer.DirectContent)
 
 
-        Dim i As Int32 = pagecount
-        Dim iPageNumber As [String] = "Page " & i & " of "
+        Dim iPageNumber As String = "Page " & pagecount & " of "
         Dim len As Single = bf.GetWidthPoint(iPageNumber, 10)
         Dim pageSize As Rectangle = document.PageSize
         cb.SetRGBColorFill(0, 0, 0)
         cb.BeginText()
         cb.SetFontAndSize(bf, 11)
         cb.SetTextMatrix(pageSize.GetLeft(40), pageSize.GetBottom(10))
-        If Not IsNothing(showPageNumber) AndAlso showPageNumber = 1 Then
+        If showPageNumber = 1 Then
             cb.ShowTextAligned(PdfContentByte.ALIGN_CENTER, iPageNumber, pageSize.GetRight(75), pageSize.GetBottom(10), 0)
         End If
         cb.EndText()
@@ -303,7 +302,7 @@ Public Class PDFFooter
             template.EndText()
         End If
 
-        If Not IsNothing(showPageNumber) AndAlso showPageNumber = 1 Then
+        If showPageNumber = 1 Then
             ' The template is placed just left of the right edge by the width of "Page n of " at
             ' 10 points. The total drawn into it later completes the text.
             cb.AddTemplate(template, pageSize.GetRight(5) - len, pageSize.GetBottom(10))
@@ -441,7 +440,7 @@ Public Class PDFFooter
                     ' The alias and name are joined with ". ". An alias that already ends in a
                     ' period gives "..", which is cut back to "." before proper casing.
                     patientName = If(Not IsDBNull(dtResult.Rows(i)("sac_alias") + ". " + dtResult.Rows(i)("PTC_NAME")), dtResult.Rows(i)("sac_alias") + ". " + dtResult.Rows(i)("PTC_NAME"), "")
-                    _FileData = _FileData.Replace("[Name]", StrConv(patientName.ToString.Replace("..", "."), VbStrConv.ProperCase))
+                    _FileData = _FileData.Replace("[Name]", StrConv(patientName.Replace("..", "."), VbStrConv.ProperCase))
 
                     ' Sex codes other than F and M leave the gender text as it was.
                     If Not IsDBNull(dtResult.Rows(i)("PTC_SEX")) Then
